@@ -10,14 +10,13 @@ Partial Class privado_subirfoto
             ' Replaces the separators of the culture-formatted date so it can be used as a file
             ' name.
             timestamp = timestamp.Replace("/", "_").Replace(":", "-").Replace(" ", "_")
-            Session("foto") = timestamp & ".jpg"
+            Session("foto") = timestamp & "_" & System.Guid.NewGuid().ToString("N") & ".jpg"
             Dim fileName As String = Path.Combine(Server.MapPath("~/privado/fotos/"), Session("foto").ToString())
-            ' CreateNew throws an IOException when the file already exists, so a second upload
-            ' within the same second fails.
-            Dim outStream As FileStream = New FileStream(fileName, FileMode.CreateNew, FileAccess.Write)
-            Dim binWriter As BinaryWriter = New BinaryWriter(outStream)
-            binWriter.Write(imageBuffer)
-            outStream.Close()
+            Using outStream As FileStream = New FileStream(fileName, FileMode.CreateNew, FileAccess.Write)
+                Dim binWriter As BinaryWriter = New BinaryWriter(outStream)
+                binWriter.Write(imageBuffer)
+                outStream.Close()
+            End Using
         End Using
     End Sub
 End Class

@@ -20,11 +20,15 @@ Public Class SubirFotoTest
                 Next
                 Dim body As New ByteArrayContent(photo)
                 body.Headers.ContentType = New Headers.MediaTypeHeaderValue("image/jpeg")
-                Dim response = client.PostAsync("http://127.0.0.1:8080/subirfoto.aspx", body).Result
-                Assert.Equal(Net.HttpStatusCode.OK, response.StatusCode)
+                ' Two uploads within the same second each get their own file.
+                For i As Integer = 1 To 2
+                    Dim response = client.PostAsync("http://127.0.0.1:8080/subirfoto.aspx", body).Result
+                    Assert.Equal(Net.HttpStatusCode.OK, response.StatusCode)
+                Next
             End Using
-            Dim added As String = Assert.Single(Directory.GetFiles(fotos, "*.jpg").Except(before))
-            Assert.Equal(photo, File.ReadAllBytes(added))
+            Dim added As String() = Directory.GetFiles(fotos, "*.jpg").Except(before).ToArray()
+            Assert.Equal(2, added.Length)
+            Assert.All(added, Sub(f) Assert.Equal(photo, File.ReadAllBytes(f)))
         Finally
             server.Kill(True)
         End Try
